@@ -155,7 +155,7 @@ Partial Class FrmMain
         ' FrmMain
         ' 
         AutoScaleDimensions = New SizeF(10F, 25F)
-        AutoScaleMode = AutoScaleMode.Font
+        AutoScaleMode = AutoScaleMode.None
         ClientSize = New Size(828, 656)
         Controls.Add(lblTransferInfo)
         Controls.Add(lblStatus)

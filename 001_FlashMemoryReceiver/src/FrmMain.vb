@@ -318,7 +318,7 @@ Public Class FrmMain
 
         ' Exactly 64 characters are required because the caller decodes the token as hex into 32
         ' bytes, the same length the sender must send. A 64-character value that is not valid hex
-        ' makes Convert.FromHexString throw FormatException during the authentication stage.
+        ' makes Byte.Parse throw FormatException during the authentication stage.
         If String.IsNullOrWhiteSpace(token) OrElse token.Length <> 64 Then
             Throw New InvalidOperationException(
             "Authentication token is missing or invalid."
@@ -388,9 +388,9 @@ Public Class FrmMain
         Try
 
             Do While Not token.IsCancellationRequested
-                ' Cancelling the token or stopping the listener ends this pending accept with
-                ' OperationCanceledException, SocketException or ObjectDisposedException.
-                Dim client As TcpClient = Await tcpListener.AcceptTcpClientAsync(token)
+                ' Stopping the listener ends this pending accept with SocketException or
+                ' ObjectDisposedException.
+                Dim client As TcpClient = Await tcpListener.AcceptTcpClientAsync()
 
                 activeClient = client
 
@@ -530,8 +530,9 @@ Public Class FrmMain
 
                     transferStage = "Authenticating Sender"
 
-                    Dim expectedToken As Byte() =
-                        Convert.FromHexString(GetAuthenticationToken())
+                    Dim tokenHex As String = GetAuthenticationToken()
+                    Dim expectedToken As Byte() = Enumerable.Range(0, tokenHex.Length \ 2).
+                        Select(Function(i) Byte.Parse(tokenHex.Substring(i * 2, 2), Globalization.NumberStyles.AllowHexSpecifier)).ToArray()
 
                     ' Sized at 32 bytes to match the hex-decoded token. FixedTimeEquals returns
                     ' False for different lengths, so a mismatched configured length is always

@@ -194,7 +194,7 @@ Partial Class FrmMain
         ' FrmMain
         ' 
         AutoScaleDimensions = New SizeF(10F, 25F)
-        AutoScaleMode = AutoScaleMode.Font
+        AutoScaleMode = AutoScaleMode.None
         ClientSize = New Size(878, 910)
         Controls.Add(btnBrowseZip)
         Controls.Add(btnCancelSend)

@@ -89,9 +89,10 @@ Partial Public Class FrmMain
             Throw New InvalidOperationException("Authentication token is missing or invalid.")
         End If
 
-        ' Convert.FromHexString throws a FormatException if any character is not a hex digit. The
-        ' send handler reports that through its general catch.
-        Return Convert.FromHexString(token)
+        ' Byte.Parse throws a FormatException if any character is not a hex digit. The send handler
+        ' reports that through its general catch.
+        Return Enumerable.Range(0, token.Length \ 2).
+            Select(Function(i) Byte.Parse(token.Substring(i * 2, 2), Globalization.NumberStyles.AllowHexSpecifier)).ToArray()
     End Function
 
     ''' <summary>
@@ -211,17 +212,13 @@ Partial Public Class FrmMain
                     ' Recursion covers all subfolders, unreadable folders are skipped instead of
                     ' throwing, and reparse points such as junctions and symbolic links are not
                     ' followed.
-                    Dim options As New EnumerationOptions() With {
-                        .RecurseSubdirectories = True,
-                        .IgnoreInaccessible = True,
-                        .AttributesToSkip = FileAttributes.ReparsePoint
-                    }
+                    Dim attributesToSkip As FileAttributes = FileAttributes.ReparsePoint
 
                     For Each folder In folders
                         ' Any exception stops enumeration of this folder only. Files already added
                         ' from it are kept, and the loop moves on to the next folder.
                         Try
-                            For Each sourceFile In Directory.EnumerateFiles(folder, "*", options)
+                            For Each sourceFile In EnumerateFilesSafely(folder, attributesToSkip)
                                 If seen.Add(sourceFile) Then
                                     result.Add(sourceFile)
                                 End If
@@ -253,6 +250,30 @@ Partial Public Class FrmMain
             btnCollectFiles.Enabled = True
         End Try
     End Sub
+
+    ''' <summary>
+    ''' Lists every file under folder and its subfolders. A folder that cannot be read is skipped
+    ''' instead of throwing, and files and folders carrying any of attributesToSkip are left out, so
+    ''' symbolic links and junctions are not followed.
+    ''' </summary>
+    Private Iterator Function EnumerateFilesSafely(folder As String, attributesToSkip As FileAttributes) As IEnumerable(Of String)
+        Dim entries As FileSystemInfo()
+        Try
+            entries = New DirectoryInfo(folder).GetFileSystemInfos()
+        Catch ex As UnauthorizedAccessException
+            Return
+        End Try
+
+        For Each entry In entries.Where(Function(item) (item.Attributes And attributesToSkip) = 0)
+            If TypeOf entry Is DirectoryInfo Then
+                For Each sourceFile In EnumerateFilesSafely(entry.FullName, attributesToSkip)
+                    Yield sourceFile
+                Next
+            Else
+                Yield entry.FullName
+            End If
+        Next
+    End Function
 
     ' Compress - create the ZIP file at the location chosen in the save dialog
     Private Async Sub btnCompress_Click(sender As Object, e As EventArgs) Handles btnCompress.Click
@@ -322,7 +343,7 @@ Partial Public Class FrmMain
                                     ' "C:\Data\Photos\Trip\a.jpg", the relative path "Trip\a.jpg"
                                     ' becomes "Trip/a.jpg", because ZIP entry names use forward
                                     ' slashes.
-                                    Dim entryName As String = Path.GetRelativePath(root, sourceFile).Replace("\", "/")
+                                    Dim entryName As String = sourceFile.Substring(root.TrimEnd(Path.DirectorySeparatorChar, Path.AltDirectorySeparatorChar).Length + 1).Replace("\", "/")
                                     ' Prefixes the root folder's own name. The example entry
                                     ' becomes "Photos/Trip/a.jpg". The trailing separator is
                                     ' trimmed first, because GetFileName would return an empty
@@ -416,7 +437,7 @@ Partial Public Class FrmMain
             ' cancelled.
             Using tcpClient As New Net.Sockets.TcpClient()
                 ' Connects to the receiver's IP address and port
-                Await tcpClient.ConnectAsync(destinationIP, destinationPort, cancellationToken)
+                Await tcpClient.ConnectAsync(destinationIP, destinationPort)
                 ' Catches a cancel request that arrives after the connect has completed.
                 cancellationToken.ThrowIfCancellationRequested()
 
@@ -453,7 +474,7 @@ Partial Public Class FrmMain
                             ' The SHA-256 hash covers the certificate's whole DER encoding,
                             ' written as uppercase hex. The comparison ignores case either way.
                             Dim actualFingerprint As String =
-                          Convert.ToHexString(SHA256.HashData(liveCertificate.RawData))
+                          BitConverter.ToString(SHA256.Create().ComputeHash(liveCertificate.RawData)).Replace("-", "")
 
                             Return String.Equals(actualFingerprint,
                                  expectedFingerprint,
@@ -463,13 +484,11 @@ Partial Public Class FrmMain
                     ' Performs SSL/TLS handshake.
                     ' FlashMemoryTransferReceiver is the expected certificate subject/common name used by the receiver.
                     Await sslStream.AuthenticateAsClientAsync(
-                            New Net.Security.SslClientAuthenticationOptions() With {
-                                .TargetHost = "FlashMemoryTransferReceiver",
-                                .EnabledSslProtocols = System.Security.Authentication.SslProtocols.Tls12 Or
+                                "FlashMemoryTransferReceiver",
+                                Nothing,
+                                System.Security.Authentication.SslProtocols.Tls12 Or
                                                    System.Security.Authentication.SslProtocols.Tls13,
-                                .CertificateRevocationCheckMode = X509RevocationMode.NoCheck
-                            },
-                            cancellationToken)
+                                False)
                     ' After the handshake, the token is checked once more before any secret is
                     ' written.
                     cancellationToken.ThrowIfCancellationRequested()
@@ -486,7 +505,7 @@ Partial Public Class FrmMain
                     ' Writes the 32 raw token bytes with no length prefix, so the receiver must
                     ' read exactly 32 bytes.
                     Await sslStream.WriteAsync(
-                    authToken.AsMemory(),
+                    authToken, 0, authToken.Length,
                     cancellationToken)
 
                     Await sslStream.FlushAsync(cancellationToken)
@@ -500,7 +519,7 @@ Partial Public Class FrmMain
 
                     Do While totalRead < response.Length
                         Dim bytes As Integer =
-                            Await sslStream.ReadAsync(response.AsMemory(totalRead), cancellationToken)
+                            Await sslStream.ReadAsync(response, totalRead, response.Length - totalRead, cancellationToken)
 
                         ' A read of zero bytes means the receiver closed the stream, for example
                         ' after rejecting the token.
@@ -564,7 +583,7 @@ Partial Public Class FrmMain
 
                             ' Hashing reads the whole file once before sending, which leaves the
                             ' stream at its end. That is why the position is reset next.
-                            originalZipHash = Await Security.Cryptography.SHA256.HashDataAsync(fileStream, cancellationToken)
+                            originalZipHash = Await Task.Run(Function() SHA256.Create().ComputeHash(fileStream), cancellationToken)
 
                             cancellationToken.ThrowIfCancellationRequested()
 
@@ -594,7 +613,7 @@ Partial Public Class FrmMain
                                     CInt(Math.Min(buffer.Length, remainingBytes))
 
                                 Dim bytesRead As Integer =
-                                    Await fileStream.ReadAsync(buffer.AsMemory(0, bytesToRead), cancellationToken)
+                                    Await fileStream.ReadAsync(buffer, 0, bytesToRead, cancellationToken)
 
                                 ' A read of zero bytes before the loop finishes means the file got
                                 ' shorter after it was measured.
@@ -605,7 +624,7 @@ Partial Public Class FrmMain
 
                                 ' Only the bytes actually read are written, so a short read does
                                 ' not send stale buffer content.
-                                Await sslStream.WriteAsync(buffer.AsMemory(0, bytesRead), cancellationToken)
+                                Await sslStream.WriteAsync(buffer, 0, bytesRead, cancellationToken)
 
                                 totalSent += bytesRead
 
@@ -635,7 +654,7 @@ Partial Public Class FrmMain
 
                             ' Stage 7: Send SHA-256 hash after the ZIP contents.
                             ' Receiver uses this hash to verify the received ZIP file.
-                            Await sslStream.WriteAsync(originalZipHash.AsMemory(), cancellationToken)
+                            Await sslStream.WriteAsync(originalZipHash, 0, originalZipHash.Length, cancellationToken)
                             ' The 32-byte hash follows the body directly and is flushed, so the
                             ' receiver can verify the file before it answers.
                             Await sslStream.FlushAsync(cancellationToken)
@@ -649,7 +668,7 @@ Partial Public Class FrmMain
 
                         Do While ackRead < ack.Length
                             Dim ackBytesRead As Integer =
-                                Await sslStream.ReadAsync(ack.AsMemory(ackRead), cancellationToken)
+                                Await sslStream.ReadAsync(ack, ackRead, ack.Length - ackRead, cancellationToken)
 
                             If ackBytesRead = 0 Then
                                 Throw New IOException("Receiver closed the connection before acknowledgment.")

@@ -306,14 +306,15 @@ Public Class FrmMain
     End Function
 
     ''' <summary>
-    ''' Read from the user-level environment variable, not the process one. A value set at user
-    ''' level is found even if the process environment lacks it.
+    ''' On Windows read from the user-level environment variable, not the process one, so a value set
+    ''' at user level is found even if the process environment lacks it. Elsewhere there is no
+    ''' user-level store, and the process environment, where a Unix user's variables live, is read.
     ''' </summary>
     Private Function GetAuthenticationToken() As String
         Dim token As String =
         Environment.GetEnvironmentVariable(
             "FLASHMEMORY_TRANSFER_TOKEN",
-            EnvironmentVariableTarget.User
+            If(Environment.OSVersion.Platform = PlatformID.Win32NT, EnvironmentVariableTarget.User, EnvironmentVariableTarget.Process)
         )
 
         ' Exactly 64 characters are required because the caller decodes the token as hex into 32

@@ -76,14 +76,15 @@ Partial Public Class FrmMain
     End Sub
 
     ''' <summary>
-    ''' Reads the shared token from the user-scope environment variable. Exactly 64 hex characters
+    ''' Reads the shared token from the user-scope environment variable on Windows, and from the
+    ''' process environment elsewhere, where no user scope exists. Exactly 64 hex characters
     ''' decode to 32 raw bytes. It is called only after the TLS handshake, so a missing token is
     ''' reported after the connection has already been made.
     ''' </summary>
     Private Function GetAuthenticationToken() As Byte()
         Dim token As String = Environment.GetEnvironmentVariable(
             "FLASHMEMORY_TRANSFER_TOKEN",
-            EnvironmentVariableTarget.User)
+            If(Environment.OSVersion.Platform = PlatformID.Win32NT, EnvironmentVariableTarget.User, EnvironmentVariableTarget.Process))
 
         If String.IsNullOrWhiteSpace(token) OrElse token.Length <> 64 Then
             Throw New InvalidOperationException("Authentication token is missing or invalid.")
@@ -461,8 +462,9 @@ Partial Public Class FrmMain
                             Return False
                         End If
 
-                        ' The receiver's certificate is pinned by its SHA-256 fingerprint.
-                        Dim expectedFingerprint As String = "ACEB80942F1F8E541C150C036B8694D2B3F2A149FAA503F4E68A1DE464FC8E39"
+                        ' The receiver's certificate is pinned by its SHA-256 fingerprint, the
+                        ' ReceiverCertificateFingerprint setting. A missing setting matches nothing.
+                        Dim expectedFingerprint As String = Configuration.ConfigurationManager.AppSettings("ReceiverCertificateFingerprint")
                         ' The validity window is compared with the local clock. A certificate that
                         ' is expired or not yet valid is refused before its hash is computed.
                         Using liveCertificate As New X509Certificate2(certificate)

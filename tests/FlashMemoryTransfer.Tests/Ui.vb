@@ -16,6 +16,11 @@ Friend Class Ui
     Public ReadOnly Answers As New Queue(Of String)
     Private ReadOnly answerer As New Timer() With {.Interval = 50}
     Private ReadOnly forms As New List(Of Form)
+    ''' <summary>
+    ''' A message box under another one stays open until the top one closes, and is pressed again
+    ''' at each tick until then; its text is kept once.
+    ''' </summary>
+    Private ReadOnly answered As New HashSet(Of Form)
     Private ReadOnly root As String =
         Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.UserProfile), "FlashMemoryTests-" & Guid.NewGuid().ToString("N"))
 
@@ -59,11 +64,29 @@ Friend Class Ui
         Return folder
     End Function
 
+    ''' <summary>Calls a form's private method and rethrows what it throws as it is.</summary>
+    Public Shared Function CallPrivate(form As Form, method As String, ParamArray arguments As Object()) As Object
+        Try
+            Return form.GetType().GetMethod(method, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(form, arguments)
+        Catch ex As TargetInvocationException
+            Runtime.ExceptionServices.ExceptionDispatchInfo.Capture(ex.InnerException).Throw()
+            Throw
+        End Try
+    End Function
+
+    Public Shared Function FreePort() As Integer
+        Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        listener.Start()
+        Dim port As Integer = CType(listener.LocalEndpoint, Net.IPEndPoint).Port
+        listener.Stop()
+        Return port
+    End Function
+
     Private Sub Answer(sender As Object, e As EventArgs)
         For Each dialog As Form In Application.OpenForms.Cast(Of Form)().ToList()
             Select Case dialog.GetType().Name
                 Case "MessageBoxForm"
-                    Messages.Add(CStr(dialog.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(dialog)))
+                    If answered.Add(dialog) Then Messages.Add(CStr(dialog.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(dialog)))
                     Press(dialog, "OK")
                 Case "DialogForm"
                     If Answers.Count = 0 Then Continue For

@@ -7,10 +7,18 @@ cd "$(dirname "$0")/.."
 work="$(mktemp -d)"
 trap 'rm -rf "$work"' EXIT
 export XDG_CONFIG_HOME="$work/config" XDG_DATA_HOME="$work/data"
+# Mono drops a private key one of whose parts is a byte shorter than its full size (a leading zero
+# byte, about one key in thirty); such a key is made again.
+short_part() {
+    openssl rsa -in "$1" -outform der -traditional 2>/dev/null | openssl asn1parse -inform der |
+        awk 'NR >= 5 { sub(/.*l= */, ""); if ($1 + 0 < (NR == 5 ? 256 : 128)) short = 1 } END { exit !short }'
+}
 # r: the receiver's certificate, put in the store. i: one of the same name that is not pinned.
 for c in r i; do
-    openssl req -x509 -newkey rsa:2048 -nodes -keyout "$work/$c.key" -out "$work/$c.pem" -days 365 \
-        -subj "/CN=FlashMemoryTransferReceiver" 2>/dev/null
+    while [ ! -f "$work/$c.key" ] || short_part "$work/$c.key"; do
+        openssl req -x509 -newkey rsa:2048 -nodes -keyout "$work/$c.key" -out "$work/$c.pem" -days 365 \
+            -subj "/CN=FlashMemoryTransferReceiver" 2>/dev/null
+    done
     openssl pkcs12 -export -in "$work/$c.pem" -inkey "$work/$c.key" -out "$work/$c.pfx" -passout pass:test \
         -macalg sha1 -keypbe PBE-SHA1-3DES -certpbe PBE-SHA1-3DES
 done

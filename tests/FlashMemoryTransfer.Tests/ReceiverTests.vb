@@ -27,14 +27,14 @@ Public Class ReceiverTests
         ui.Click(receiver, "btnBrowseDestination")
 
         Assert.Equal(destination, Ui.Find(Of TextBox)(receiver, "txtDestination").Text)
-        Assert.Equal("Destination folder selected.", Shown("lblStatus"))
+        Assert.Equal("Destination folder selected.", Ui.Shown(receiver, "lblStatus"))
     End Sub
 
     <Fact>
     Public Sub StartListensOnPort()
         ui.Click(receiver, "btnStartListening")
 
-        Assert.Equal("Listening on port " & port, Shown("lblStatus"))
+        Assert.Equal("Listening on port " & port, Ui.Shown(receiver, "lblStatus"))
         Assert.False(Ui.Find(Of Button)(receiver, "btnStartListening").Enabled)
         Dim second As New TcpListener(IPAddress.Any, port)
         Assert.Throws(Of SocketException)(Sub() second.Start())
@@ -44,7 +44,7 @@ Public Class ReceiverTests
     Public Sub StopClosesSocketAndEnablesStart()
         ui.Click(receiver, "btnStartListening")
         ui.Click(receiver, "btnStopListening")
-        ui.WaitFor(Function() Shown("lblStatus") = "Server stopped.")
+        ui.WaitFor(Function() Ui.Shown(receiver, "lblStatus") = "Server stopped.")
 
         Assert.True(Ui.Find(Of Button)(receiver, "btnStartListening").Enabled)
         Dim listener As New TcpListener(IPAddress.Any, port)
@@ -59,10 +59,10 @@ Public Class ReceiverTests
         ui.Click(receiver, "btnStartListening")
         taken.Stop()
 
-        Assert.Equal("Server failed to start.", Shown("lblStatus"))
+        Assert.Equal("Server failed to start.", Ui.Shown(receiver, "lblStatus"))
         Assert.StartsWith("Unable to start server: ", ui.Messages.Single())
         ui.Click(receiver, "btnStartListening")
-        Assert.Equal("Listening on port " & port, Shown("lblStatus"))
+        Assert.Equal("Listening on port " & port, Ui.Shown(receiver, "lblStatus"))
     End Sub
 
     <Fact>
@@ -85,14 +85,14 @@ Public Class ReceiverTests
     <InlineData("backup.zip", 256, "Invalid file name length.")>
     Public Sub RefusesNameThatIsNotPlainZip(name As String, nameLength As Integer, reason As String)
         Assert.Equal("AUTH_OK", Speak(SenderToken(), name, nameLength, {1, 2, 3}, Nothing))
-        Assert.Equal(reason, Shown("lblTransferInfo"))
+        Assert.Equal(reason, Ui.Shown(receiver, "lblTransferInfo"))
         Assert.Empty(Directory.GetFileSystemEntries(destination))
     End Sub
 
     <Fact>
     Public Sub DeletesBodyWhoseHashDoesNotMatch()
         Assert.Equal("AUTH_OK", Speak(SenderToken(), "backup.zip", -1, {1, 2, 3}, New Byte(31) {}))
-        Assert.Equal("SHA-256 verification failed.", Shown("lblTransferInfo"))
+        Assert.Equal("SHA-256 verification failed.", Ui.Shown(receiver, "lblTransferInfo"))
         Assert.Empty(Directory.GetFileSystemEntries(destination))
     End Sub
 
@@ -101,7 +101,7 @@ Public Class ReceiverTests
         Ui.Find(Of TextBox)(receiver, "txtDestination").Text = Path.Combine(destination, "gone")
 
         Assert.Equal("AUTH_OK", Speak(SenderToken(), "backup.zip", -1, {1, 2, 3}, Nothing))
-        Assert.Equal("Select a valid destination folder.", Shown("lblTransferInfo"))
+        Assert.Equal("Select a valid destination folder.", Ui.Shown(receiver, "lblTransferInfo"))
     End Sub
 
     <Theory>
@@ -148,7 +148,7 @@ Public Class ReceiverTests
     ''' Receiver has finished, and returns all the Receiver answered.
     ''' </summary>
     Private Function Speak(token As Byte(), name As String, nameLength As Integer, body As Byte(), hash As Byte()) As String
-        If Shown("txtDestination") = "" Then Ui.Find(Of TextBox)(receiver, "txtDestination").Text = destination
+        If Ui.Shown(receiver, "txtDestination") = "" Then Ui.Find(Of TextBox)(receiver, "txtDestination").Text = destination
         ui.Click(receiver, "btnStartListening")
         Dim conversation As Task(Of String) = Task.Run(
             Function()
@@ -182,17 +182,13 @@ Public Class ReceiverTests
                     End Using
                 End Using
             End Function)
-        ui.WaitFor(Function() conversation.IsCompleted AndAlso Shown("lblStatus") = "Receive failed.")
+        ui.WaitFor(Function() conversation.IsCompleted AndAlso Ui.Shown(receiver, "lblStatus") = "Receive failed.")
         Return conversation.Result
     End Function
 
     Private Shared Function SenderToken() As Byte()
         Dim hex As String = Environment.GetEnvironmentVariable("FLASHMEMORY_TRANSFER_TOKEN")
         Return Enumerable.Range(0, 32).Select(Function(i) Convert.ToByte(hex.Substring(i * 2, 2), 16)).ToArray()
-    End Function
-
-    Private Function Shown(control As String) As String
-        Return Ui.Find(Of Control)(receiver, control).Text
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose

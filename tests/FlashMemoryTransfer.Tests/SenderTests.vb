@@ -16,7 +16,7 @@ Public Class SenderTests
         ui.Click(sender, "btnBrowseList")
 
         Assert.Equal({first, missing & " (Not Found)", second}, Ui.Find(Of ListBox)(sender, "lstFolders").Items.Cast(Of String)())
-        Assert.Equal("Loaded 2 valid folders.", Shown("lblStatus"))
+        Assert.Equal("Loaded 2 valid folders.", Ui.Shown(sender, "lblStatus"))
     End Sub
 
     <Fact>
@@ -30,7 +30,7 @@ Public Class SenderTests
         Collect(WriteList(first, nested, Path.Combine(first, "missing")))
 
         Assert.Equal(expected.OrderBy(Function(f) f), Ui.Find(Of ListBox)(sender, "lstFiles").Items.Cast(Of String)())
-        Assert.Equal("Files Found: 2", Shown("lblFileCount"))
+        Assert.Equal("Files Found: 2", Ui.Shown(sender, "lblFileCount"))
     End Sub
 
     <Fact>
@@ -45,7 +45,7 @@ Public Class SenderTests
         Dim zipPath As String = Path.Combine(ui.NewFolder("out"), "backup.zip")
         ui.Answers.Enqueue(zipPath)
         ui.Click(sender, "btnCompress")
-        ui.WaitFor(Function() Shown("lblStatus") = "Compression completed successfully.")
+        ui.WaitFor(Function() Ui.Shown(sender, "lblStatus") = "Compression completed successfully.")
 
         Using zip As ZipArchive = ZipFile.OpenRead(zipPath)
             Assert.Equal({"Data/readme.txt", "Photos/Trip/b.jpg", "Photos/a.jpg"}, zip.Entries.Select(Function(entry) entry.FullName).OrderBy(Function(name) name, StringComparer.Ordinal))
@@ -62,11 +62,11 @@ Public Class SenderTests
         ui.Answers.Enqueue(notArchive)
         ui.Click(sender, "btnBrowseZip")
         Assert.Equal("Unable to select ZIP file: The selected file is not a valid ZIP archive.", ui.Messages.Single())
-        Assert.Equal("Ready", Shown("lblStatus"))
+        Assert.Equal("Ready", Ui.Shown(sender, "lblStatus"))
 
         ui.Answers.Enqueue(ValidZip())
         ui.Click(sender, "btnBrowseZip")
-        Assert.Equal("Existing ZIP file selected.", Shown("lblStatus"))
+        Assert.Equal("Existing ZIP file selected.", Ui.Shown(sender, "lblStatus"))
     End Sub
 
     <Theory>
@@ -103,7 +103,7 @@ Public Class SenderTests
     Private Sub Collect(listFile As String)
         Ui.Find(Of TextBox)(sender, "txtListFile").Text = listFile
         ui.Click(sender, "btnCollectFiles")
-        ui.WaitFor(Function() Shown("lblStatus") = "File collection completed.")
+        ui.WaitFor(Function() Ui.Shown(sender, "lblStatus") = "File collection completed.")
     End Sub
 
     Private Function WriteList(ParamArray lines As String()) As String
@@ -124,10 +124,6 @@ Public Class SenderTests
         Dim filePath As String = Path.Combine(folder, name)
         File.WriteAllText(filePath, name)
         Return filePath
-    End Function
-
-    Private Function Shown(control As String) As String
-        Return Ui.Find(Of Control)(sender, control).Text
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose

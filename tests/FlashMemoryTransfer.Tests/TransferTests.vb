@@ -32,8 +32,8 @@ Public Class TransferTests
         ui.Click(receiver, "btnStartListening")
 
         Dim sender As FlashMemorySender.FrmMain = Send(zipPath, port)
-        ui.WaitFor(Function() Status(sender) = "ZIP file sent successfully." AndAlso
-                       Status(receiver) = "ZIP received and verified successfully.")
+        ui.WaitFor(Function() Ui.Shown(sender, "lblStatus") = "ZIP file sent successfully." AndAlso
+                       Ui.Shown(receiver, "lblStatus") = "ZIP received and verified successfully.")
 
         Dim received As String = Ui.Find(Of TextBox)(receiver, "txtReceivedFile").Text
         Assert.Matches("backup_\d{8}_\d{6}_\d{3}\.zip$", received)
@@ -52,7 +52,7 @@ Public Class TransferTests
         ui.Click(receiver, "btnStartListening")
 
         Send(zipPath, port)
-        ui.WaitFor(Function() Status(receiver) = "ZIP received and extracted successfully.")
+        ui.WaitFor(Function() Ui.Shown(receiver, "lblStatus") = "ZIP received and extracted successfully.")
 
         Dim extracted As String = Path.Combine(destination, "photos")
         Assert.Equal("Extracted to: " & extracted, Ui.Find(Of Label)(receiver, "lblTransferInfo").Text)
@@ -69,10 +69,10 @@ Public Class TransferTests
         ' Clicked as soon as the first block is sent, as a person watching the status would.
         AddHandler Ui.Find(Of Label)(sender, "lblStatus").TextChanged,
             Sub()
-                If Status(sender).StartsWith("Sending:") AndAlso Ui.Find(Of Button)(sender, "btnCancelSend").Enabled Then ui.Click(sender, "btnCancelSend")
+                If Ui.Shown(sender, "lblStatus").StartsWith("Sending:") AndAlso Ui.Find(Of Button)(sender, "btnCancelSend").Enabled Then ui.Click(sender, "btnCancelSend")
             End Sub
         ui.Click(sender, "btnSend")
-        ui.WaitFor(Function() Status(sender) = "Transfer cancelled." AndAlso Status(receiver) = "Receive failed.")
+        ui.WaitFor(Function() Ui.Shown(sender, "lblStatus") = "Transfer cancelled." AndAlso Ui.Shown(receiver, "lblStatus") = "Receive failed.")
 
         Assert.Equal(0, Ui.Find(Of ProgressBar)(sender, "progressTransfer").Value)
         Assert.True(Ui.Find(Of Button)(sender, "btnSend").Enabled)
@@ -86,7 +86,7 @@ Public Class TransferTests
         Dim impostor As New X509Certificate2(Environment.GetEnvironmentVariable("IMPOSTOR_CERTIFICATE"), "test")
         Dim sender As FlashMemorySender.FrmMain = Send(MakeZip(ui.NewFolder("sent"), "backup.zip", 0), FakeReceiver(impostor))
 
-        ui.WaitFor(Function() Status(sender) = "Transfer failed.")
+        ui.WaitFor(Function() Ui.Shown(sender, "lblStatus") = "Transfer failed.")
         Assert.Contains(ui.Messages, Function(message) message.StartsWith("Unable to send ZIP file:"))
     End Sub
 
@@ -131,7 +131,7 @@ Public Class TransferTests
         Dim sender As FlashMemorySender.FrmMain = ui.Open(Of FlashMemorySender.FrmMain)()
         ui.Answers.Enqueue(zipPath)
         ui.Click(sender, "btnBrowseZip")
-        Assert.Equal("Existing ZIP file selected.", Status(sender))
+        Assert.Equal("Existing ZIP file selected.", Ui.Shown(sender, "lblStatus"))
         Ui.Find(Of TextBox)(sender, "txtIPAddress").Text = "127.0.0.1"
         Ui.Find(Of NumericUpDown)(sender, "nudPort").Value = toPort
         Return sender
@@ -152,10 +152,6 @@ Public Class TransferTests
             If padding > 0 Then entry.Write(New Byte(padding - 1) {}, 0, padding)
         End Using
         Return zipPath
-    End Function
-
-    Private Shared Function Status(form As Form) As String
-        Return Ui.Find(Of Label)(form, "lblStatus").Text
     End Function
 
     Private Shared Function Hash(filePath As String) As String

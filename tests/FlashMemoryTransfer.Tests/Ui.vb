@@ -42,6 +42,10 @@ Friend Class Ui
         Return CType(form.Controls.Find(name, True).Single(), T)
     End Function
 
+    Public Shared Function Shown(form As Form, control As String) As String
+        Return Find(Of Control)(form, control).Text
+    End Function
+
     Public Sub Click(form As Form, button As String)
         Find(Of Button)(form, button).PerformClick()
     End Sub

@@ -176,7 +176,8 @@ Public Class ReceiverTests
                             writer.Write(If(hash, Cryptography.SHA256.Create().ComputeHash(body)))
                             writer.Flush()
                             tls.CopyTo(answer)
-                        Catch ex As IOException
+                        Catch ex As Exception When TypeOf ex.GetBaseException() Is IOException OrElse TypeOf ex.GetBaseException() Is SocketException
+                            ' The Receiver closed the connection at a refusal, before all was written.
                         End Try
                         Return Text.Encoding.UTF8.GetString(answer.ToArray())
                     End Using

@@ -317,7 +317,7 @@ Partial Public Class FrmMain
                 Await Task.Run(
                     Sub()
                         Using zip As Compression.ZipArchive =
-                        Compression.ZipFile.Open(zipPath, IO.Compression.ZipArchiveMode.Create)
+                        New Compression.ZipArchive(File.Create(zipPath), IO.Compression.ZipArchiveMode.Create)
 
                             ' Tracks entry names already written, ignoring case, so the archive
                             ' never holds two entries with the same name.

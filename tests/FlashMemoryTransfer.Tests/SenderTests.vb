@@ -42,7 +42,9 @@ Public Class SenderTests
         File.WriteAllText(Path.Combine(other, "a.jpg"), "second")
         Collect(WriteList(data, photos, other))
 
+        ' Saved over an earlier archive, as when the default name is taken a second time.
         Dim zipPath As String = Path.Combine(ui.NewFolder("out"), "backup.zip")
+        File.WriteAllText(zipPath, "an earlier archive")
         ui.Answers.Enqueue(zipPath)
         ui.Click(sender, "btnCompress")
         ui.WaitFor(Function() Ui.Shown(sender, "lblStatus") = "Compression completed successfully.")

@@ -100,7 +100,8 @@ Friend Class Ui
                         Press(dialog, "OK")
                     Else
                         Controls(dialog).OfType(Of ComboBox)().First(Function(box) box.DropDownStyle = ComboBoxStyle.DropDown).Text = Answers.Dequeue()
-                        Press(dialog, "Open", "Save")
+                        ' Pressed after this tick, which then answers a box the press opens (overwrite?).
+                        dialog.BeginInvoke(Sub() Press(dialog, "Open", "Save"))
                     End If
             End Select
         Next

@@ -857,7 +857,7 @@ Public Class FrmMain
                         Function()
                             Return ExtractZipSafely(
                                 localPath,
-                                txtDestination.Text
+                                Path.GetDirectoryName(localPath)
                             )
                         End Function,
                         cancellationToken

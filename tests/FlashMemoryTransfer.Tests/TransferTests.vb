@@ -50,6 +50,11 @@ Public Class TransferTests
         Dim zipPath As String = MakeZip(ui.NewFolder("sent"), "photos.zip", 0)
         Ui.Find(Of CheckBox)(receiver, "chkAutoExtract").Checked = True
         ui.Click(receiver, "btnStartListening")
+        ' Another folder is chosen while the ZIP is arriving; it is extracted beside where it was saved.
+        AddHandler Ui.Find(Of Label)(receiver, "lblStatus").TextChanged,
+            Sub()
+                If Ui.Shown(receiver, "lblStatus") = "Receiving ZIP file..." Then Ui.Find(Of TextBox)(receiver, "txtDestination").Text = ui.NewFolder("later")
+            End Sub
 
         Send(zipPath, port)
         ui.WaitFor(Function() Ui.Shown(receiver, "lblStatus") = "ZIP received and extracted successfully.")

@@ -1,10 +1,3 @@
-Imports System.IO
-Imports System.IO.Compression
-Imports System.Net
-Imports System.Net.Security
-Imports System.Net.Sockets
-Imports System.Security
-
 ''' <summary>
 ''' R1, R2 and R3, then the rules the Receiver's jobs rest on: its wire protocol, spoken here by a
 ''' sender of the test's own, and safe extraction.

@@ -1,6 +1,3 @@
-Imports System.IO
-Imports System.IO.Compression
-
 ''' <summary>S1 to S4, then the rules that collection, compression, ZIP choice and sending rest on.</summary>
 Public Class SenderTests
     Implements IDisposable

@@ -1,12 +1,3 @@
-Imports System.IO
-Imports System.IO.Compression
-Imports System.Net
-Imports System.Net.Security
-Imports System.Net.Sockets
-Imports System.Security
-Imports System.Security.Cryptography
-Imports System.Security.Cryptography.X509Certificates
-
 ''' <summary>
 ''' R4, R5, S5 and S6: a Receiver window and a Sender window in one test, on 127.0.0.1. The test
 ''' certificate that tests/run-tests.sh put in the store is pinned in this test assembly's config.

@@ -1,6 +1,3 @@
-Imports System.IO
-Imports System.Reflection
-
 ''' <summary>
 ''' Drives the programs' windows as a person would: clicks buttons, answers the programs' own file,
 ''' folder and message dialogs from a timer that ticks inside their modal loops, and pumps the

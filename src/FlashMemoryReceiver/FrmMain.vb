@@ -1,4 +1,3 @@
-Imports System.Buffers.Binary
 Imports System.IO
 Imports System.IO.Compression
 Imports System.Net
@@ -543,7 +542,7 @@ Public Class FrmMain
                     Await ReadExactAsync(
                         sslStream,
                         receivedToken,
-                        32,
+                        receivedToken.Length,
                         cancellationToken
                     )
 
@@ -592,7 +591,7 @@ Public Class FrmMain
                     Await ReadExactAsync(
                         sslStream,
                         fileNameLengthBytes,
-                        4,
+                        fileNameLengthBytes.Length,
                         cancellationToken
                     )
 
@@ -642,7 +641,7 @@ Public Class FrmMain
                     Await ReadExactAsync(
                         sslStream,
                         fileSizeBytes,
-                        8,
+                        fileSizeBytes.Length,
                         cancellationToken
                     )
 
@@ -731,7 +730,7 @@ Public Class FrmMain
                                 Dim requested As Integer =
                                     CInt(
                                         Math.Min(
-                                            CLng(buffer.Length),
+                                            buffer.Length,
                                             remaining
                                         )
                                     )
@@ -797,7 +796,7 @@ Public Class FrmMain
                             Await ReadExactAsync(
                                 sslStream,
                                 expectedHash,
-                                32,
+                                expectedHash.Length,
                                 cancellationToken
                             )
 

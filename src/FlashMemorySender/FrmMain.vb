@@ -338,8 +338,7 @@ Partial Public Class FrmMain
 
                                 ' A file under none of the listed folders is skipped and nothing
                                 ' is reported.
-                                If root Is Nothing Then
-                                Else
+                                If root IsNot Nothing Then
                                     ' For root "C:\Data\Photos" and file
                                     ' "C:\Data\Photos\Trip\a.jpg", the relative path "Trip\a.jpg"
                                     ' becomes "Trip/a.jpg", because ZIP entry names use forward
